@@ -319,13 +319,13 @@ Public Class Object3D
 		Dim v As Mesh.Vertex = New Mesh.Vertex()
 		With v
 			.flags = Integer.Parse(data(0))
-			' Dots become commas before parsing with the current culture. The value reads as
-			' written only where the decimal separator is a comma.
-			.x = Double.Parse(data(1).Replace(".", ","))
-			.y = Double.Parse(data(2).Replace(".", ","))
-			.z = Double.Parse(data(3).Replace(".", ","))
-			.u = Double.Parse(data(4).Replace(".", ","))
-			.v = Double.Parse(data(5).Replace(".", ","))
+			' The file writes numbers with a dot, so they are parsed with the invariant culture
+			' and read as written whatever the current culture is.
+			.x = Double.Parse(data(1), CultureInfo.InvariantCulture)
+			.y = Double.Parse(data(2), CultureInfo.InvariantCulture)
+			.z = Double.Parse(data(3), CultureInfo.InvariantCulture)
+			.u = Double.Parse(data(4), CultureInfo.InvariantCulture)
+			.v = Double.Parse(data(5), CultureInfo.InvariantCulture)
 			.boneIndex = Integer.Parse(data(6))
 		End With		
 		meshWorking.vertrices.Add(v)
@@ -339,9 +339,9 @@ Public Class Object3D
 		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 		Dim n As Mesh.Normal = New Mesh.Normal()
 		With n
-			.x = Double.Parse(data(0).Replace(".", ","))
-			.y = Double.Parse(data(1).Replace(".", ","))
-			.z = Double.Parse(data(2).Replace(".", ","))
+			.x = Double.Parse(data(0), CultureInfo.InvariantCulture)
+			.y = Double.Parse(data(1), CultureInfo.InvariantCulture)
+			.z = Double.Parse(data(2), CultureInfo.InvariantCulture)
 		End With		
 		meshWorking.normals.Add(n)
 	End Sub
@@ -359,12 +359,12 @@ Public Class Object3D
 			.flags = Integer.Parse(data(0))
 			' Indices are read as Double, then CInt rounds to the nearest integer, with ties
 			' to even: 2.5 gives 2.
-			.v0 = CInt(Double.Parse(data(1).Replace(".", ",")))
-			.v1 = CInt(Double.Parse(data(2).Replace(".", ",")))
-			.v2 = CInt(Double.Parse(data(3).Replace(".", ",")))
-			.n0 = CInt(Double.Parse(data(4).Replace(".", ",")))
-			.n1 = CInt(Double.Parse(data(5).Replace(".", ",")))
-			.n2 = CInt(Double.Parse(data(6).Replace(".", ",")))
+			.v0 = CInt(Double.Parse(data(1), CultureInfo.InvariantCulture))
+			.v1 = CInt(Double.Parse(data(2), CultureInfo.InvariantCulture))
+			.v2 = CInt(Double.Parse(data(3), CultureInfo.InvariantCulture))
+			.n0 = CInt(Double.Parse(data(4), CultureInfo.InvariantCulture))
+			.n1 = CInt(Double.Parse(data(5), CultureInfo.InvariantCulture))
+			.n2 = CInt(Double.Parse(data(6), CultureInfo.InvariantCulture))
 			.smoothgrp = Integer.Parse(data(7))
 		End With
 
@@ -390,54 +390,54 @@ Public Class Object3D
 		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 	
 		With materialWorking
-			.ambient0 = Double.Parse(data(0).Replace(".", ",")) 
-			.ambient1 = Double.Parse(data(1).Replace(".", ",")) 
-			.ambient2 = Double.Parse(data(2).Replace(".", ",")) 
-			.ambient3 = Double.Parse(data(3).Replace(".", ",")) 
+			.ambient0 = Double.Parse(data(0), CultureInfo.InvariantCulture) 
+			.ambient1 = Double.Parse(data(1), CultureInfo.InvariantCulture) 
+			.ambient2 = Double.Parse(data(2), CultureInfo.InvariantCulture) 
+			.ambient3 = Double.Parse(data(3), CultureInfo.InvariantCulture) 
 		End With
 	End Sub
 
 	Private Sub loadMS3DObjectMaterialDiffuse(ByVal str As String) 
 		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 		With materialWorking
-			.diffuse0 = Double.Parse(data(0).Replace(".", ",")) 
-			.diffuse1 = Double.Parse(data(1).Replace(".", ",")) 
-			.diffuse2 = Double.Parse(data(2).Replace(".", ",")) 
-			.diffuse3 = Double.Parse(data(3).Replace(".", ",")) 
+			.diffuse0 = Double.Parse(data(0), CultureInfo.InvariantCulture) 
+			.diffuse1 = Double.Parse(data(1), CultureInfo.InvariantCulture) 
+			.diffuse2 = Double.Parse(data(2), CultureInfo.InvariantCulture) 
+			.diffuse3 = Double.Parse(data(3), CultureInfo.InvariantCulture) 
 		End With
 	End Sub
 	
 	Private Sub loadMS3DObjectMaterialSpecular(ByVal str As String) 
 		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 		With materialWorking
-			.specular0 = Double.Parse(data(0).Replace(".", ",")) 
-			.specular1 = Double.Parse(data(1).Replace(".", ",")) 
-			.specular2 = Double.Parse(data(2).Replace(".", ",")) 
-			.specular3 = Double.Parse(data(3).Replace(".", ",")) 
+			.specular0 = Double.Parse(data(0), CultureInfo.InvariantCulture) 
+			.specular1 = Double.Parse(data(1), CultureInfo.InvariantCulture) 
+			.specular2 = Double.Parse(data(2), CultureInfo.InvariantCulture) 
+			.specular3 = Double.Parse(data(3), CultureInfo.InvariantCulture) 
 		End With
 	End Sub
 	
 	Private Sub loadMS3DObjectMaterialEmissive(ByVal str As String) 
 		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 		With materialWorking
-			.emissive0 = Double.Parse(data(0).Replace(".", ",")) 
-			.emissive1 = Double.Parse(data(1).Replace(".", ",")) 
-			.emissive2 = Double.Parse(data(2).Replace(".", ",")) 
-			.emissive3 = Double.Parse(data(3).Replace(".", ",")) 
+			.emissive0 = Double.Parse(data(0), CultureInfo.InvariantCulture) 
+			.emissive1 = Double.Parse(data(1), CultureInfo.InvariantCulture) 
+			.emissive2 = Double.Parse(data(2), CultureInfo.InvariantCulture) 
+			.emissive3 = Double.Parse(data(3), CultureInfo.InvariantCulture) 
 		End With
 	End Sub
 
 	Private Sub loadMS3DObjectMaterialShininess(ByVal str As String) 
 		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 		With materialWorking
-			.shininess = Double.Parse(data(0).Replace(".", ",")) 
+			.shininess = Double.Parse(data(0), CultureInfo.InvariantCulture) 
 		End With
 	End Sub
 
 	Private Sub loadMS3DObjectMaterialTransparency(ByVal str As String) 
 		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 		With materialWorking
-			.transparency = Double.Parse(data(0).Replace(".", ",")) 
+			.transparency = Double.Parse(data(0), CultureInfo.InvariantCulture) 
 		End With
 	End Sub
 
@@ -455,7 +455,7 @@ Public Class Object3D
 			' An empty quoted path leaves colorMap unset.
 			If tmpStr.Length > 0 Then
 				If prefixPath.Length > 0 Then
-					.colorMap = prefixPath + "\\" + tmpStr
+					.colorMap = Path.Combine(prefixPath, tmpStr)
 				Else
 					.colorMap = tmpStr
 				End If
@@ -475,7 +475,7 @@ Public Class Object3D
 			End If
 			If tmpStr.Length > 0 Then
 				If prefixPath.Length > 0 Then
-					.alphaMap = prefixPath + "\\" + tmpStr
+					.alphaMap = Path.Combine(prefixPath, tmpStr)
 				Else
 					.alphaMap = tmpStr
 				End If
