@@ -5,13 +5,14 @@ Imports Xunit
 
 Public Class LoadTests
 
+	Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+
 	''' <summary>
 	''' Writes a model of two meshes and two materials, with comment and blank lines between the
 	''' sections, into a folder of its own, and loads it in a culture whose decimal separator is
 	''' a dot and whose group separator is a comma.
 	''' </summary>
-	Private Shared Function loadModel(ByRef folder As String) As Object3D
-		folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+	Private Function loadModel() As Object3D
 		Directory.CreateDirectory(folder)
 		Dim fileName As String = Path.Combine(folder, "model.txt")
 		File.WriteAllLines(fileName, New String() {
@@ -53,8 +54,7 @@ Public Class LoadTests
 
 	<Fact>
 	Public Sub load3DObjectReadsMeshes()
-		Dim folder As String = Nothing
-		Dim model As Object3D = loadModel(folder)
+		Dim model As Object3D = loadModel()
 
 		Assert.True(model.ready)
 		Assert.Equal(2, model.meshes.Count)
@@ -83,8 +83,7 @@ Public Class LoadTests
 
 	<Fact>
 	Public Sub load3DObjectReadsMaterials()
-		Dim folder As String = Nothing
-		Dim model As Object3D = loadModel(folder)
+		Dim model As Object3D = loadModel()
 
 		Assert.Equal(2, model.materials.Count)
 		Dim skin As Material = model.materials(0)
