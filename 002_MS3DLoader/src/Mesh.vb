@@ -107,7 +107,9 @@ Public Class Mesh
 
 
         If texture IsNot Nothing Then
-            Gl.glGenTextures(1, hTexture)
+            ' The texture object is made on the first call and refilled on later ones, so
+            ' repeated frames do not add texture objects.
+            If hTexture = 0 Then Gl.glGenTextures(1, hTexture)
             Gl.glBindTexture(Gl.GL_TEXTURE_2D, hTexture)
 
             Gl.glTexParameteri(Gl.GL_TEXTURE_2D, Gl.GL_TEXTURE_WRAP_S, Gl.GL_REPEAT)

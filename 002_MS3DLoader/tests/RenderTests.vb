@@ -51,6 +51,11 @@ Public Class RenderTests
 
 		Gl.glClear(Gl.GL_COLOR_BUFFER_BIT Or Gl.GL_DEPTH_BUFFER_BIT)
 		model.render()
+		' The next frame draws with the texture object of the first one instead of making another.
+		Dim hTexture As Integer = model.meshes(0).hTexture
+		Gl.glClear(Gl.GL_COLOR_BUFFER_BIT Or Gl.GL_DEPTH_BUFFER_BIT)
+		model.render()
+		Assert.Equal(hTexture, model.meshes(0).hTexture)
 		Assert.Equal(New Byte() {0, 255, 0}, pixelAt(60, 56))
 		Assert.Equal(New Byte() {255, 0, 0}, pixelAt(10, 20))
 		Assert.Equal(New Byte() {0, 0, 255}, pixelAt(30, 20))
