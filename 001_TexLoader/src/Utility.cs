@@ -31,6 +31,7 @@ namespace TexLoader
                 }
             }
 
+            b.Dispose();
             return n;
         }
     }

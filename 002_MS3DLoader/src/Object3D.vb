@@ -97,9 +97,10 @@ Public Class Object3D
 		Try
 			fs = New System.IO.FileStream(fileName, FileMode.Open, FileAccess.Read, FileShare.Read)
 			sr = New StreamReader(fs, System.Text.Encoding.Default)
-			' Only the state is reset here. The lists and counters keep earlier contents, so a
-			' second load on the same object appends to them.
+			' Only the state and the mesh counter are reset here. The lists keep earlier
+			' contents, so a second load on the same object appends to them.
 			loadState = LOAD_STATE.FILE_HEADER
+			actualMesh = 0
 			Do While sr.EndOfStream = false
 				str = sr.ReadLine()
 				' Comment and blank lines are skipped in every state, so they never advance a
@@ -114,15 +115,18 @@ Public Class Object3D
 							' Frames and Frame lines must come before the Meshes line, because
 							' that line ends the header.
 							If str.StartsWith("Meshes:") = True Then
-								loadState = LOAD_STATE.MESH_NAME
+								If meshesCount > 0 Then
+									loadState = LOAD_STATE.MESH_NAME
+								Else
+									loadState = LOAD_STATE.MATERIALS_COUNT
+								End If
 							End If
 						Case LOAD_STATE.MESH_NAME
 							meshWorking = New Mesh()
 							meshWorking.obj3D = Me
 							loadMS3DObjectMeshName(str)
 							actualMesh += 1
-							' actualMesh counts names read so far. With Meshes: 0, the next
-							' line is still read as a mesh name before switching to materials.
+							' actualMesh counts names read so far.
 							If actualMesh <= meshesCount Then
 								loadState = LOAD_STATE.VERTRICES_COUNT
 							Else
@@ -298,14 +302,16 @@ Public Class Object3D
 
 	
 	Private Sub loadMS3DObjectMeshName(ByVal str As String) 
-		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
+		' The fields are split after the closing quote, so the name may hold spaces.
+		Dim nameEnd As Integer = str.LastIndexOf(""""c)
+		Dim data() As String = str.Substring(nameEnd + 1).Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 		
 		With meshWorking
 			' The name is quoted and the quotes are cut off: "Body" 0 2 gives name Body, flags
-			' 0, material index 2. A name with a space would split and shift the later fields.
-			.name = data(0).Substring(1, data(0).Length -2)
-			.flags = Integer.Parse(data(1))
-			.materialIndex = Integer.Parse(data(2))
+			' 0, material index 2.
+			.name = str.Substring(1, nameEnd - 1)
+			.flags = Integer.Parse(data(0))
+			.materialIndex = Integer.Parse(data(1))
 		End With
 	End Sub
 
@@ -382,7 +388,7 @@ Public Class Object3D
 		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 	
 		With materialWorking
-			.name = data(0).Substring(1, data(0).Length -2)
+			.name = str.Substring(1, str.Length -2)
 		End With
 	End Sub
 	
@@ -446,7 +452,7 @@ Public Class Object3D
 		
 		With materialWorking
 			Dim tmpStr As string
-			tmpStr = data(0).Substring(1, data(0).Length -2)
+			tmpStr = str.Substring(1, str.Length -2)
 			' A leading ./ or .\ is dropped so the path joins to the model folder:
 			' "./skin.bmp" becomes skin.bmp.
 			If tmpStr.StartsWith("./") = True OrElse tmpStr.StartsWith(".\") = True Then
@@ -468,7 +474,7 @@ Public Class Object3D
 	
 		With materialWorking
 			Dim tmpStr As string
-			tmpStr = data(0).Substring(1, data(0).Length -2)
+			tmpStr = str.Substring(1, str.Length -2)
 			' Same rules as the colour map. An empty path leaves alphaMap unset.
 			If tmpStr.StartsWith("./") = True OrElse tmpStr.StartsWith(".\") = True Then
 				tmpStr = tmpStr.Substring(2)

@@ -38,7 +38,7 @@ Public Class LoadTests
 			"0.000000 0.050000 0.000000 1.000000",
 			"12.500000",
 			"0.750000",
-			"""./skin.bmp""",
+			"""./my skin.bmp""",
 			"""""",
 			"""Green""",
 			"0 1 0 1", "0 1 0 1", "0 0 0 1", "0 0 0 1", "0", "1",
@@ -94,7 +94,7 @@ Public Class LoadTests
 		Assert.Equal(New Double() {0, 0.05, 0, 1}, New Double() {skin.emissive0, skin.emissive1, skin.emissive2, skin.emissive3})
 		Assert.Equal(12.5, skin.shininess)
 		Assert.Equal(0.75, skin.transparency)
-		Assert.Equal(Path.Combine(folder, "skin.bmp"), skin.colorMap)
+		Assert.Equal(Path.Combine(folder, "my skin.bmp"), skin.colorMap)
 		Assert.Equal("", skin.alphaMap)
 
 		Assert.Equal("Green", model.materials(1).name)
