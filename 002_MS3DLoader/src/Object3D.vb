@@ -385,7 +385,6 @@ Public Class Object3D
 
 
 	Private Sub loadMS3DObjectMaterialName(ByVal str As String) 
-		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 	
 		With materialWorking
 			.name = str.Substring(1, str.Length -2)
@@ -448,7 +447,6 @@ Public Class Object3D
 	End Sub
 
 	Private Sub loadMS3DObjectMaterialColorMap(ByVal str As String) 
-		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 		
 		With materialWorking
 			Dim tmpStr As string
@@ -470,7 +468,6 @@ Public Class Object3D
 	End Sub
 
 	Private Sub loadMS3DObjectMaterialAlphaMap(ByVal str As String) 
-		Dim data() As String = str.Split(New String() {" "}, StringSplitOptions.RemoveEmptyEntries)
 	
 		With materialWorking
 			Dim tmpStr As string
