@@ -85,7 +85,7 @@ Public Class Mesh
         Dim mtrl As Material = obj3D.materials(materialIndex)
         Dim ambient() As Single = New Single() {CSng(mtrl.ambient0), CSng(mtrl.ambient1), CSng(mtrl.ambient2), CSng(mtrl.ambient3)}
         Dim diffuse() As Single = New Single() {CSng(mtrl.diffuse0), CSng(mtrl.diffuse1), CSng(mtrl.diffuse2), CSng(mtrl.diffuse3)}
-        Dim [specular]() As Single = New Single() {CSng(mtrl.specular0), CSng(mtrl.specular1), CSng(mtrl.specular2), CSng(mtrl.specular3)}
+        Dim specular() As Single = New Single() {CSng(mtrl.specular0), CSng(mtrl.specular1), CSng(mtrl.specular2), CSng(mtrl.specular3)}
         Dim emissive() As Single = New Single() {CSng(mtrl.emissive0), CSng(mtrl.emissive1), CSng(mtrl.emissive2), CSng(mtrl.emissive3)}
         Dim shininess() As Single = New Single() {CSng(mtrl.shininess)}
 
@@ -99,7 +99,7 @@ Public Class Mesh
         ' Only front faces get these values; back faces keep whatever material was set before.
         Gl.glMaterialfv(Gl.GL_FRONT, Gl.GL_AMBIENT, ambient)
         Gl.glMaterialfv(Gl.GL_FRONT, Gl.GL_DIFFUSE, diffuse)
-        Gl.glMaterialfv(Gl.GL_FRONT, Gl.GL_SPECULAR, [specular])
+        Gl.glMaterialfv(Gl.GL_FRONT, Gl.GL_SPECULAR, specular)
         Gl.glMaterialfv(Gl.GL_FRONT, Gl.GL_EMISSION, emissive)
         ' OpenGL accepts shininess only from 0 to 128; a value outside raises GL_INVALID_VALUE
         ' and the call is ignored.
@@ -200,7 +200,6 @@ Public Class Mesh
     Public Sub createVertricesList()
 
         'Create an array from vertrice vector:
-        vertricesDv = New Double() {}
         ' The bound is the last index, so the array has Count*3+1 elements: two vertices give
         ' seven, with indexes 0 to 5 filled and the last left 0.
         vertricesDv = New Double(vertrices.Count * 3) {}
@@ -217,7 +216,6 @@ Public Class Mesh
     Public Sub createNormalsList()
 
         'Create an array from normals vector:
-        normalsDv = New Double() {}
         ' Same sizing as vertricesDv: Count*3+1 elements, the last left 0.
         normalsDv = New Double(normals.Count * 3) {}
 
@@ -233,7 +231,6 @@ Public Class Mesh
     Public Sub createTrianglesList()
 
         'Create an array from triangle vector:
-        trianglesIv = New Integer() {}
         ' Same sizing: Count*3+1 elements, three vertex indexes per triangle, the last left 0.
         trianglesIv = New Integer(triangles.Count * 3) {}
 
