@@ -126,12 +126,9 @@ Public Class Object3D
 							meshWorking.obj3D = Me
 							loadMS3DObjectMeshName(str)
 							actualMesh += 1
-							' actualMesh counts names read so far.
-							If actualMesh <= meshesCount Then
-								loadState = LOAD_STATE.VERTRICES_COUNT
-							Else
-								loadState = LOAD_STATE.MATERIALS_COUNT
-							End If
+							' Entered only while a declared mesh is still to come, so a name
+							' line is always followed by its vertex count.
+							loadState = LOAD_STATE.VERTRICES_COUNT
 						Case LOAD_STATE.VERTRICES_COUNT
 							loadMS3DObjectVertricesCount(str)
 							actualVertex = 1
